@@ -121,9 +121,13 @@ Public Class Publicador
             ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
             AddHandler WebClientActualizador.DownloadProgressChanged, AddressOf ProgresoDescarga
             AddHandler WebClientActualizador.DownloadFileCompleted, AddressOf FinDescarga
+            DescargaCompleta = False
+            ErrorDescarga = False
             WebClientActualizador.DownloadFileAsync(New System.Uri(httpOrigen), RutaDestino)
-            ' Blocks until FinDescarga sets one of the flags, checking every 300 ms.
+            ' Blocks until FinDescarga sets one of the flags, checking every 300 ms; FinDescarga
+            ' runs on the form's thread, so its pending messages are processed meanwhile.
             While Not (DescargaCompleta Or ErrorDescarga)
+                System.Windows.Forms.Application.DoEvents()
                 Thread.Sleep(300)
             End While
             If ErrorDescarga Then
