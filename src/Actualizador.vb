@@ -170,23 +170,24 @@ Public Class Actualizador
                 CreaEstructuraDirectorio(System.IO.Path.GetDirectoryName(RutaDestino))
             End If
 
-            Dim ClienteWeb As New WebClient
-            ServicePointManager.Expect100Continue = True
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+            Using ClienteWeb As New WebClient
+                ServicePointManager.Expect100Continue = True
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
-            DescargaCompleta = False
-            ErrorDescarga = False
-            AddHandler ClienteWeb.DownloadProgressChanged, AddressOf ProgresoDescarga
-            AddHandler ClienteWeb.DownloadFileCompleted, AddressOf FinDescarga
+                DescargaCompleta = False
+                ErrorDescarga = False
+                AddHandler ClienteWeb.DownloadProgressChanged, AddressOf ProgresoDescarga
+                AddHandler ClienteWeb.DownloadFileCompleted, AddressOf FinDescarga
 
-            ClienteWeb.DownloadFileAsync(New Uri(httpOrigen), RutaDestino)
+                ClienteWeb.DownloadFileAsync(New Uri(httpOrigen), RutaDestino)
 
-            Do Until DescargaCompleta Or ErrorDescarga
-                Application.DoEvents()
-            Loop
-            If ErrorDescarga Then
-                Throw New Exception(_MensajeError)
-            End If
+                Do Until DescargaCompleta Or ErrorDescarga
+                    Application.DoEvents()
+                Loop
+                If ErrorDescarga Then
+                    Throw New Exception(_MensajeError)
+                End If
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
         End Try

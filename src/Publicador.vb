@@ -53,8 +53,9 @@ Public Class Publicador
             If File.Exists(_ArchivoVersionesXML) Then
                 Try
                     Versiones = DeserializaFichero(_ArchivoVersionesXML, GetType(Versiones))
-                    ' First throws if the manifest has no entry for the initial DLL, and any
-                    ' exception here only shows a message and then publishing continues.
+                    ' First throws if the manifest has no entry for the initial DLL. Any exception
+                    ' here but the same version shows a message, and publishing continues unless the
+                    ' user cancels; the same version always stops it.
                     UltimaVersionAplicacion = (From x In Versiones.Archivos Where x.NombreFichero = _DLLInicial).First
                     VersionActual = ""
                     ' The version check only runs when the initial DLL is being published;
@@ -63,17 +64,17 @@ Public Class Publicador
                         Dim ensamblado As Reflection.Assembly = System.Reflection.Assembly.LoadFrom(_DirectorioOrigen & UltimaVersionAplicacion.NombreFichero)
                         VersionActual = ensamblado.GetName.Version.Major.ToString & "." & ensamblado.GetName.Version.Minor.ToString
                         If UltimaVersionAplicacion.Version = VersionActual Then
-                            Throw New Exception("La versión actual es la misma que la que intenta publicar")
+                            Throw New ApplicationException("La versión actual es la misma que la que intenta publicar")
                         End If
                     End If
-                    Dim NombreCopia As String = _DirectorioCopias & "Copia " & VersionActual & " " & Now.ToString("yyyyMMddhhmmss")
+                    Dim NombreCopia As String = _DirectorioCopias & "Copia " & VersionActual & " " & Now.ToString("yyyyMMddHHmmss")
                     AñadirInfo("Creando Copia Versión Anterior " & NombreCopia)
                     ' The destination is copied out before it is deleted, so the previous release
                     ' survives in the backup folder.
                     CopiaDirectorio(_DirectorioDestino, NombreCopia, True, True, Nothing, Nothing, 0, False, True)
                     Directory.Delete(_DirectorioDestino, True)
-                Catch ex As Exception
-                    MsgBox(ex.Message, MsgBoxStyle.OkCancel, "No se ha podido crear la copia de seguridad")
+                Catch ex As Exception When Not TypeOf ex Is ApplicationException
+                    If MsgBox(ex.Message, MsgBoxStyle.OkCancel, "No se ha podido crear la copia de seguridad") = MsgBoxResult.Cancel Then Throw
                 End Try
 
             End If
@@ -117,22 +118,23 @@ Public Class Publicador
 
     Public Sub DescargaFicheroHTTP(httpOrigen As String, RutaDestino As String)
         Try
-            Dim WebClientActualizador As New WebClient
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
-            AddHandler WebClientActualizador.DownloadProgressChanged, AddressOf ProgresoDescarga
-            AddHandler WebClientActualizador.DownloadFileCompleted, AddressOf FinDescarga
-            DescargaCompleta = False
-            ErrorDescarga = False
-            WebClientActualizador.DownloadFileAsync(New System.Uri(httpOrigen), RutaDestino)
-            ' Blocks until FinDescarga sets one of the flags, checking every 300 ms; FinDescarga
-            ' runs on the form's thread, so its pending messages are processed meanwhile.
-            While Not (DescargaCompleta Or ErrorDescarga)
-                System.Windows.Forms.Application.DoEvents()
-                Thread.Sleep(300)
-            End While
-            If ErrorDescarga Then
-                Throw New Exception(MensajeError)
-            End If
+            Using WebClientActualizador As New WebClient
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
+                AddHandler WebClientActualizador.DownloadProgressChanged, AddressOf ProgresoDescarga
+                AddHandler WebClientActualizador.DownloadFileCompleted, AddressOf FinDescarga
+                DescargaCompleta = False
+                ErrorDescarga = False
+                WebClientActualizador.DownloadFileAsync(New System.Uri(httpOrigen), RutaDestino)
+                ' Blocks until FinDescarga sets one of the flags, checking every 300 ms; FinDescarga
+                ' runs on the form's thread, so its pending messages are processed meanwhile.
+                While Not (DescargaCompleta Or ErrorDescarga)
+                    System.Windows.Forms.Application.DoEvents()
+                    Thread.Sleep(300)
+                End While
+                If ErrorDescarga Then
+                    Throw New Exception(MensajeError)
+                End If
+            End Using
         Catch ex As Exception
             Throw
         End Try

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Windows.Forms
 
 ''' <summary>
 ''' What the tests share: temporary folders, and the two forms opened as a calling program does.
@@ -23,6 +24,25 @@ Module Ayudas
         Dim publicador As New Publicador(ficheros, origen, destino, destino & "Versiones.xml", "AutoActualizador.dll", copias)
         publicador.ShowDialog()
         Return publicador
+    End Function
+
+    ''' <summary>
+    ''' Runs accion and answers each message box that it opens with the given button, as a user would;
+    ''' returns the titles of the boxes answered.
+    ''' </summary>
+    Function Responde(respuesta As DialogResult, accion As Action) As List(Of String)
+        Dim titulos As New List(Of String)
+        Using reloj As New Timer With {.Interval = 200}
+            AddHandler reloj.Tick, Sub()
+                                       For Each caja In Application.OpenForms.OfType(Of Form).Where(Function(f) Not TypeOf f Is Publicador).ToList()
+                                           titulos.Add(caja.Text)
+                                           caja.DialogResult = respuesta
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return titulos
     End Function
 
     Function Actualiza(url As String, directorio As String, soloComprueba As Boolean) As Actualizador

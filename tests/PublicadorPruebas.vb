@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports Ionic.Zip
+Imports System.Windows.Forms
 Imports Xunit
 
 Public Class PublicadorPruebas
@@ -42,6 +43,25 @@ Public Class PublicadorPruebas
         Assert.True(File.Exists(Path.Combine(copia, "AutoActualizador.dll.zip")))
         Assert.True(File.Exists(Path.Combine(copia, "sub", "a.txt.zip")))
         Assert.False(File.Exists(destino & "AutoActualizador.dll.zip"))
+    End Sub
+
+    <Fact>
+    Sub LaMismaVersionOUnaCopiaCanceladaDetienenLaPublicacion()
+        Dim origen = CarpetaTemporal(), destino = CarpetaTemporal(), copias = CarpetaTemporal()
+        File.Copy(GetType(Publicador).Assembly.Location, origen & "AutoActualizador.dll")
+        Publica(origen, destino, copias)
+        Dim publicador As Publicador = Nothing
+
+        ' The same version again is refused even when the user accepts every message.
+        Assert.Equal({"Error"}, Responde(DialogResult.OK, Sub() publicador = Publica(origen, destino, copias)))
+        Assert.False(publicador.CopiaCorrecta)
+        Assert.Empty(Directory.GetDirectories(copias))
+
+        ' A manifest that can't be read stops the backup, and Cancel leaves the old release as it was.
+        File.WriteAllText(destino & "Versiones.xml", "roto")
+        Responde(DialogResult.Cancel, Sub() publicador = Publica(origen, destino, copias))
+        Assert.False(publicador.CopiaCorrecta)
+        Assert.Equal("roto", File.ReadAllText(destino & "Versiones.xml"))
     End Sub
 
     <Fact>
