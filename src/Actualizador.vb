@@ -54,13 +54,13 @@ Public Class Actualizador
             If System.IO.File.Exists(_FicheroVersiones) Then System.IO.File.Delete(_FicheroVersiones)
 
             Try
-                Dim ex2 As Exception = Nothing
+                Dim ultimoError As Exception = Nothing
                 Do
                     Try
                         DescargaFicheroHTTP(_UrlDescargaVersiones, _FicheroVersiones)
                         Exit Do
-                    Catch ex2_AS As Exception
-                        ex2 = ex2_AS
+                    Catch ex As Exception
+                        ultimoError = ex
                         intento = intento + 1
                         AñadirInfo("Buscando Actualizaciones. Intento " + intento.ToString() + " ...")
                         System.Threading.Thread.Sleep(5000)
@@ -69,7 +69,7 @@ Public Class Actualizador
                 Loop Until intento > 2
 
                 If intento > 2 Then
-                    Throw New Exception("No se ha podido comprobar nuevas versiones. " + ex2.Message)
+                    Throw New Exception("No se ha podido comprobar nuevas versiones. " + ultimoError.Message)
                 End If
 
                 lVersiones = DeserializaFichero(_FicheroVersiones, GetType(Versiones))
@@ -107,9 +107,9 @@ Public Class Actualizador
                         _MensajeError = "INSTANCIAS_ABIERTAS"
                         Exit Try
                     End If
-                    '2. Descargamos los ficheros (files).
+                    '2. Descargamos los ficheros.
                     For Each objversion In lVersiones.Archivos
-                        Dim roruta As String = _UrlDescargaArchivos + objversion.NombreFichero + ".zip?Fecha=" + Now.ToString("yyyyMMddhhmmss")
+                        Dim urlzip As String = _UrlDescargaArchivos + objversion.NombreFichero + ".zip?Fecha=" + Now.ToString("yyyyMMddhhmmss")
                         Dim rutafichero As String = _DirectorioArchivos + objversion.NombreFichero
                         Dim actfile As Boolean
 
@@ -122,16 +122,15 @@ Public Class Actualizador
                                 Try
                                     Dim rutazip As String = rutafichero + ".zip"
                                     If System.IO.File.Exists(rutazip) Then System.IO.File.Delete(rutazip)
-                                    DescargaFicheroHTTP(roruta, rutazip)
+                                    DescargaFicheroHTTP(urlzip, rutazip)
                                     If System.IO.File.Exists(rutafichero) Then System.IO.File.Delete(rutafichero)
                                     AñadirInfo("Descomprimiendo Actualización Archivo " + objversion.NombreFichero + " ...")
 
                                     ExtraeDeZip(rutazip, System.IO.Path.GetDirectoryName(rutafichero))
                                     Exit Do
-                                Catch ex3_AS As Exception
-                                    Dim ex3 = ex3_AS
+                                Catch ex As Exception
                                     If intento > 3 Then
-                                        Throw New Exception("No se ha podido descargar el fichero " + objversion.NombreFichero, ex3)
+                                        Throw New Exception("No se ha podido descargar el fichero " + objversion.NombreFichero, ex)
                                     Else
                                         intento = intento + 1
                                         AñadirInfo("Descargando " + objversion.NombreFichero + ". Intento " + intento.ToString() + " ...")
